@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text
 Imports Dispose_File
 Imports Xunit
 

@@ -101,9 +101,10 @@ Public Class Handle_File
             While True
                 Data = .ReadLine
 
-                If Data = Nothing Or Data = "" Then Exit While
+                If Data Is Nothing Then Exit While
 
                 If CodeSwitch = True Then Data = Decryption_String((Date.Now.Year * 913) + Date.Now.Month * Date.Now.Day * 913, Data)
+                If indexData >= Value.Length Then ReDim Preserve Value(indexData)
                 Value(indexData) = Data
                 indexData += 1
             End While
@@ -125,7 +126,7 @@ Public Class Handle_File
         With New StreamReader(FilePath)
             While True
                 Data = .ReadLine
-                If Data = Nothing Or Data = "" Then Exit While
+                If Data Is Nothing Then Exit While
                 If Data = Condition Then
                     Data = .ReadLine
                     If CodeSwitch = True Then Data = Decryption_String((Date.Now.Year * 913) + Date.Now.Month * Date.Now.Day * 913, Data)
@@ -284,7 +285,7 @@ Public Class Handle_File
 
         WorkValue = Encoding.Unicode.GetBytes(Encoding.ASCII.GetString(Value))
 
-        WorkValue(1) = GetRandomNumber()
+        If WorkValue.Length > 1 Then WorkValue(1) = GetRandomNumber()
         ReverseData(WorkValue)
 
         Return WorkValue
@@ -294,7 +295,7 @@ Public Class Handle_File
 
         WorkValue = Value
         ReverseData(WorkValue)
-        WorkValue(1) = 0
+        If WorkValue.Length > 1 Then WorkValue(1) = 0
 
         Return Encoding.ASCII.GetBytes(Encoding.Unicode.GetString(WorkValue))
     End Function

@@ -56,6 +56,7 @@ Public Class HandleFileTests
         Dim Target As String = FilePath("lines.txt")
         ' The count is capped at the array's length.
         Files.SaveDataAllLine(Password(), Target, New String() {"alpha", "Bravo 2"}, 5, True)
+        Files.SaveDataLine(Password(), Target, "", True)
         Files.SaveDataLine(Password(), Target, "charlie", True)
         Dim Stored As String = File.ReadAllText(Target)
         Assert.DoesNotContain("alpha", Stored)
@@ -64,18 +65,18 @@ Public Class HandleFileTests
         Dim Lines(9) As String
         Dim Count As Integer
         Files.LoadDataAllLine(Password(), Target, Lines, Count, True)
-        Assert.Equal(New String() {"alpha", "Bravo 2", "charlie"}, Lines.Take(Count).ToArray())
+        Assert.Equal(New String() {"alpha", "Bravo 2", "", "charlie"}, Lines.Take(Count).ToArray())
     End Sub
 
     <Fact>
-    Public Sub PlainLinesAreLoadedUpToTheFirstEmptyOne()
+    Public Sub PlainLinesAreAllLoadedPastAnEmptyOneAndBeyondTheArray()
         Dim Target As String = FilePath("plain.txt")
         Files.SaveDataAllLine(Password(), Target, New String() {"one", "two", "", "after"}, 4, False)
         Assert.Equal("one" & vbLf & "two" & vbLf & vbLf & "after" & vbLf, File.ReadAllText(Target).Replace(vbCr, ""))
-        Dim Lines(9) As String
+        Dim Lines(1) As String
         Dim Count As Integer
         Files.LoadDataAllLine(Password(), Target, Lines, Count, False)
-        Assert.Equal(New String() {"one", "two"}, Lines.Take(Count).ToArray())
+        Assert.Equal(New String() {"one", "two", "", "after"}, Lines.Take(Count).ToArray())
     End Sub
 
     <Fact>
@@ -83,12 +84,16 @@ Public Class HandleFileTests
         Dim Target As String = FilePath("keys.txt")
         Files.SaveDataLine(Password(), Target, "Name", False)
         Files.SaveDataLine(Password(), Target, "Alice", True)
+        Files.SaveDataLine(Password(), Target, "Note", False)
+        Files.SaveDataLine(Password(), Target, "", True)
         Files.SaveDataLine(Password(), Target, "City", False)
         Files.SaveDataLine(Password(), Target, "Paris", True)
 
         Dim Value As String = Nothing
         Files.LoadDataLineWithCondition(Password(), Target, Value, "City", True)
         Assert.Equal("Paris", Value)
+        Files.LoadDataLineWithCondition(Password(), Target, Value, "Note", True)
+        Assert.Equal("", Value)
 
         Value = "unchanged"
         Files.LoadDataLineWithCondition(Password(), Target, Value, "Age", True)

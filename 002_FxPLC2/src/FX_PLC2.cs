@@ -203,8 +203,8 @@ namespace FxPLC2 {
             }
             if(Tmp.Length > Length)
             {
-                // Values too wide are cut to their leftmost Length digits, not the rightmost.
-                Tmp = Strings.Mid(Tmp, 1, Length);
+                // Values too wide, such as negative ones, keep their rightmost Length digits.
+                Tmp = Strings.Right(Tmp, Length);
             }
             return Tmp;
         }

@@ -60,11 +60,12 @@ namespace FxPLC2.Tests
         [Fact]
         public void RegistersWrittenAreReadBack()
         {
-            int[] written = { 7, 0x1234, 0xFFFF, 300 };
+            // A negative value is written as its 16-bit two's complement.
+            int[] written = { 7, 0x1234, -2, 300 };
             Assert.True(Plc.Write_D(10, 4, ref written));
             var read = new int[4];
             Assert.True(Plc.Read_D(10, 4, ref read));
-            Assert.Equal(written, read);
+            Assert.Equal(new[] { 7, 0x1234, 0xFFFE, 300 }, read);
             // Each register is two bytes: D11 is the second value written.
             var one = new int[1];
             Assert.True(Plc.Read_D(11, 1, ref one));

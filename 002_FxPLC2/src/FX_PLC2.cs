@@ -2,7 +2,6 @@ using System;
 using System.Diagnostics;
 using System.Runtime.CompilerServices;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System.IO.Ports;
 
 namespace FxPLC2 {
@@ -40,14 +39,12 @@ namespace FxPLC2 {
                 Plc.Open();
                 ReturnValue = true;
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 // An open failure is reported through a message box and a false return; no
                 // exception reaches the caller.
-                ProjectData.SetProjectError(e);
                 Interaction.MsgBox("料笼A通讯失败");
                 ReturnValue = false;
-                ProjectData.ClearProjectError();
             }
             return ReturnValue;
         }
@@ -238,7 +235,7 @@ namespace FxPLC2 {
                 Sum = Sum + Strings.Asc(Strings.Mid(Str, i, 1));
             }
             Tmp = Conversion.Hex(Sum);
-            if(Operators.CompareString(Strings.Mid(Tmp, Tmp.Length - 1, 2), Strings.Mid(Str, Str.Length - 1, 2), false) == 0)
+            if(Strings.Mid(Tmp, Tmp.Length - 1, 2) == Strings.Mid(Str, Str.Length - 1, 2))
                 return true;
             else
             {
@@ -257,7 +254,7 @@ namespace FxPLC2 {
             switch (Plc.ReceivedBytesThreshold)
             {
                 case 1:
-                    if(Operators.CompareString(Receive, "\u0006", false) == 0)
+                    if(Receive == "\u0006")
                         FlgResult = true;
                     break;
                 case 6:

@@ -19,13 +19,11 @@ namespace FxPLC2 {
         public virtual SerialPort Plc { get => _Plc; [MethodImpl(MethodImplOptions.Synchronized)]
             set {
                 SerialDataReceivedEventHandler handler = new SerialDataReceivedEventHandler(Plc_DataReceived);
-                SerialPort port = _Plc;
                 // The handler is detached from the old port so that replacing the port never
                 // leaves two ports feeding the same flags.
-                if (port != null) port.DataReceived -= handler;
+                if (_Plc != null) _Plc.DataReceived -= handler;
                 _Plc = value;
-                port = _Plc;
-                if (port != null) port.DataReceived += handler;
+                if (_Plc != null) _Plc.DataReceived += handler;
         } }
 
         public bool Open(string Com)
@@ -86,8 +84,7 @@ namespace FxPLC2 {
                     System.Threading.Thread.Sleep(1);
                     Watch++;
                 }
-                int End = Length - 1;
-                for(int i = 0; i <= End; i++)
+                for(int i = 0; i < Length; i++)
                 {
                     Values[i] = Result[i];
                 }
@@ -105,8 +102,7 @@ namespace FxPLC2 {
                 Trans += Hexs(Length * 2, 2);
                 string Tmp;
                 Int32 Watch;
-                Int32 End = Length - 1;
-                for(int i = 0; i <= End; i++)
+                for(int i = 0; i < Length; i++)
                 {
                     Tmp = Hexs(Values[i], 4);
                     // Each value goes out low byte first. For example, 0x1234 is sent as "3412".
@@ -211,8 +207,7 @@ namespace FxPLC2 {
             int Sum = 0;
             string Tmp;
 
-            Int32 End = Str.Length;
-            for(i = 1; i <= End; i++)
+            for(i = 1; i <= Str.Length; i++)
             {
                 Sum = Sum + Strings.Asc(Strings.Mid(Str, i, 1));
             }
@@ -227,10 +222,9 @@ namespace FxPLC2 {
             string Tmp;
             Int32 i;
             Int32 Sum = 0;
-            Int32 End = Str.Length - 2;
             // The check starts at position 2 to skip the STX and excludes the final two checksum
             // characters.
-            for(i = 2; i <= End; i++)
+            for(i = 2; i <= Str.Length - 2; i++)
             {
                 Sum = Sum + Strings.Asc(Strings.Mid(Str, i, 1));
             }
@@ -268,11 +262,10 @@ namespace FxPLC2 {
                     if(CheckSum(Receive))
                     {
                         i = 0;
-                        int End = Receive.Length - 6;
                         // Each register is four hex characters, low byte first. The loop stops
                         // before the ETX and the two checksum characters. For example, the payload
                         // "3412" gives 0x34 + 0x12*256 = 0x1234.
-                        for(int j = 2; j <= End; j += 4)
+                        for(int j = 2; j <= Receive.Length - 6; j += 4)
                         {
                             Result[i] = Convert.ToInt16(Strings.Mid(Receive, j, 2), 16) +
                                         Convert.ToInt16(Strings.Mid(Receive, j + 2, 2), 16) * 256;

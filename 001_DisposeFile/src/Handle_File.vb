@@ -11,12 +11,11 @@ Public Class Handle_File
 
     Public Sub ReadFileByte(Password As String, FilePath As String, ByRef Value As Byte(), ByRef ValueLength As Integer)
         If Password <> (Date.Now.Year * 913) + Date.Now.Month * Date.Now.Day * 913 Then Exit Sub
-        Const Bit_Data As FileAccess = FileAccess.Read
         With New FileStream(FilePath, FileMode.OpenOrCreate)
             .Close()
             .Dispose()
         End With
-        With New FileStream(FilePath, FileMode.Open, Bit_Data)
+        With New FileStream(FilePath, FileMode.Open, FileAccess.Read)
             ValueLength = .Read(Value, 0, Value.Length)
             .Close()
             .Dispose()

@@ -146,9 +146,9 @@ Public Class Handle_File
     Public Function UnitallFile(Password As String, SoftFilePath As String, ProCode As String) As Boolean
         If Password <> (Date.Now.Year * 913) + Date.Now.Month * Date.Now.Day * 913 Then Return False
         Dim validate_status As Boolean = False
-        Dim time_processor As Integer = 0
-        Dim process_controlor As Integer = 0
-        Dim result_controlor As Boolean
+        Dim retry_count As Integer = 0
+        Dim launcher_turn As Integer = 0
+        Dim result_status As Boolean
         If Not File.Exists(SoftFilePath) Then
             validate_status = True : Return True
         Else
@@ -163,20 +163,20 @@ Public Class Handle_File
                     Exit While
                 Else
                     Threading.Thread.Sleep(10000)
-                    If time_processor <= 6 Then
-                        time_processor += 1
+                    If retry_count <= 6 Then
+                        retry_count += 1
                     Else
                         validate_status = False
-                        result_controlor = False
+                        result_status = False
                         Exit Function
 
                     End If
 
-                    If process_controlor = 0 Then
-                        process_controlor = 1
+                    If launcher_turn = 0 Then
+                        launcher_turn = 1
                         Shell("msiexec /x """ & Replace(ProCode, """", "") & """ /passive", AppWinStyle.MinimizedFocus, False, -1)
-                    ElseIf process_controlor = 1 Then
-                        process_controlor = 0
+                    ElseIf launcher_turn = 1 Then
+                        launcher_turn = 0
                         With New Process
                             With .StartInfo
                                 .FileName = "cmd.exe"
@@ -200,17 +200,17 @@ Public Class Handle_File
                 End If
             End While
             validate_status = True
-            result_controlor = True
+            result_status = True
         End If
-        Return result_controlor
+        Return result_status
     End Function
 
     Public Function InstallFile(Password As String, SoftFilePath As String, SetupFilePath As String) As Boolean
         If Password <> (Date.Now.Year * 913) + Date.Now.Month * Date.Now.Day * 913 Then Return False
         Dim validate_status As Boolean = False
-        Dim time_processor As Integer = 0
-        Dim process_controlor As Integer = 0
-        Dim result_controlor As Boolean
+        Dim retry_count As Integer = 0
+        Dim launcher_turn As Integer = 0
+        Dim result_status As Boolean
         If File.Exists(SoftFilePath) Then
             validate_status = True : Return True
         Else
@@ -223,23 +223,23 @@ Public Class Handle_File
             While True
                 If File.Exists(SoftFilePath) Then
                     validate_status = True
-                    result_controlor = True
+                    result_status = True
                     Exit While
                 Else
                     Threading.Thread.Sleep(10000)
-                    If time_processor <= 6 Then
-                        time_processor += 1
+                    If retry_count <= 6 Then
+                        retry_count += 1
                     Else
                         validate_status = False
-                        result_controlor = False
+                        result_status = False
                         Exit While
                     End If
 
-                    If process_controlor = 0 Then
-                        process_controlor = 1
+                    If launcher_turn = 0 Then
+                        launcher_turn = 1
                         Shell("msiexec /i """ & Replace(SetupFilePath, """", "") & """ /passive", AppWinStyle.MinimizedFocus, False, -1)
-                    ElseIf process_controlor = 1 Then
-                        process_controlor = 0
+                    ElseIf launcher_turn = 1 Then
+                        launcher_turn = 0
                         With New Process
                             With .StartInfo
                                 .FileName = "cmd.exe"
@@ -263,7 +263,7 @@ Public Class Handle_File
                 End If
             End While
         End If
-        Return result_controlor
+        Return result_status
     End Function
 
 #End Region
